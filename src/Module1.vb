@@ -439,8 +439,10 @@ Partial Module Module1
         If ii > 5000 Then JLog("Looping on Content Headers during Spam Mark!", 1)
         ' Finished Reading (and Rewriting) the Headers.
 
-        ' Now copy the rest of the message unchanged.
+        ' Now copy the rest of the message unchanged; the blank line that ended the headers is
+        ' already written.
         ii = 0
+        TextLine = ContentReader.ReadLine()
         ' ii now counts blank lines in the body; copying stops once more than 5000 have been seen.
         Do
             If TextLine Is Nothing Then
@@ -928,6 +930,7 @@ Partial Module Module1
         Try
             ' File.Copy does not overwrite, so an existing copy for the same ID throws and is
             ' logged.
+            If Not IO.Directory.Exists(BuildPath) Then IO.Directory.CreateDirectory(BuildPath)
             If IO.File.Exists(CmdFile) Then IO.File.Copy(CmdFile, CmdDFile)
             If IO.File.Exists(DataFile) Then IO.File.Copy(DataFile, DataDFile)
         Catch Ex As Exception
