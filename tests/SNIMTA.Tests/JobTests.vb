@@ -7,6 +7,12 @@ Public Class JobTests
         Return MailEnable.Lines("From: " & From, "Subject: " & Subject, "", Body)
     End Function
 
+    ' MSG1 goes to the banned bob@example.org as well, MSG2 only to ann@example.org.
+    Friend Shared Sub QueueBannedThenClean(Mail As MailEnable)
+        Mail.Queue(Command, Message("Lunch"), Id:="MSG1")
+        Mail.Queue(MailEnable.Lines("Sender=[SMTP:joe@example.com]", "Recipients=[SMTP:ann@example.org]"), Message("Lunch"), Id:="MSG2")
+    End Sub
+
     <Fact>
     Public Sub BannedSenderIsDeleted()
         Dim Mail As New MailEnable("LogToConsole=yes", Addresses:="joe@example.com")
@@ -79,8 +85,7 @@ Public Class JobTests
     <Fact>
     Public Sub StatisticsGetOneRowEachUnderOneHeader()
         Dim Mail As New MailEnable("StatToFile=yes", Addresses:="bob@example.org")
-        Mail.Queue(Command, Message("Lunch"), Id:="MSG1")
-        Mail.Queue(MailEnable.Lines("Sender=[SMTP:joe@example.com]", "Recipients=[SMTP:ann@example.org]"), Message("Lunch"), Id:="MSG2")
+        QueueBannedThenClean(Mail)
         Dim Rows() As String = Mail.Stats()
         Assert.Equal(3, Rows.Length)
         Assert.Equal("'Date Time','From','To','Subject','Status','KeyWord','Message'", Rows(0))
@@ -91,8 +96,7 @@ Public Class JobTests
     <Fact>
     Public Sub EventLogEntriesFollowTheLevel()
         Dim Mail As New MailEnable("DebugLevel=5", Addresses:="bob@example.org")
-        Mail.Queue(Command, Message("Lunch"), Id:="MSG1")
-        Mail.Queue(MailEnable.Lines("Sender=[SMTP:joe@example.com]", "Recipients=[SMTP:ann@example.org]"), Message("Lunch"), Id:="MSG2")
+        QueueBannedThenClean(Mail)
         Dim Events() As String = Mail.Events()
         Assert.Equal(2, Events.Length)
         Assert.Single(Events, Function(E) E.Contains("EntryType: 2") And E.Contains("Message Rejected"))

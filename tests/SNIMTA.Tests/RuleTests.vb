@@ -51,8 +51,7 @@ Public Class RuleTests
     <Fact>
     Public Sub StatisticsCanLeaveOutOkRowsAndLongMessages()
         Dim Mail As New MailEnable(MailEnable.Lines("StatToFile=yes", "StatRecordOK=no", "StatRecordLong=no"), Addresses:="bob@example.org")
-        Mail.Queue(JobTests.Command, JobTests.Message("Lunch"), Id:="MSG1")
-        Mail.Queue(MailEnable.Lines("Sender=[SMTP:joe@example.com]", "Recipients=[SMTP:ann@example.org]"), JobTests.Message("Lunch"), Id:="MSG2")
+        JobTests.QueueBannedThenClean(Mail)
         Dim Rows() As String = Mail.Stats()
         Assert.Equal(2, Rows.Length)
         Assert.EndsWith("'BannedAddress','bob@example.org',''", Rows(1))
