@@ -503,28 +503,28 @@ Partial Module Module1
     Public Function JClean(ByVal MyString As String) As String
 
         Dim PostString As String = MyString
-        Do While InStr(PostString, vbCr) > 1
+        Do While InStr(PostString, vbCr) > 0
             PostString = Replace(PostString, vbCr, " ")
         Loop
-        Do While InStr(PostString, vbLf) > 1
+        Do While InStr(PostString, vbLf) > 0
             PostString = Replace(PostString, vbLf, " ")
         Loop
-        Do While InStr(PostString, vbTab) > 1
+        Do While InStr(PostString, vbTab) > 0
             PostString = Replace(PostString, vbTab, " ")
         Loop
-        Do While InStr(PostString, ".") > 1
+        Do While InStr(PostString, ".") > 0
             PostString = Replace(PostString, ".", " ")
         Loop
-        Do While InStr(PostString, "!") > 1
+        Do While InStr(PostString, "!") > 0
             PostString = Replace(PostString, "!", " ")
         Loop
-        Do While InStr(PostString, "?") > 1
+        Do While InStr(PostString, "?") > 0
             PostString = Replace(PostString, "?", " ")
         Loop
-        Do While InStr(PostString, "-") > 1
+        Do While InStr(PostString, "-") > 0
             PostString = Replace(PostString, "-", " ")
         Loop
-        Do While InStr(PostString, "*") > 1
+        Do While InStr(PostString, "*") > 0
             PostString = Replace(PostString, "*", " ")
         Loop
         PostString = CollapseSpaces(PostString)
