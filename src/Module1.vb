@@ -396,6 +396,7 @@ Partial Module Module1
             ContentWriter = IO.File.CreateText(FilePathNew)
         Catch Ex As Exception
             JLog("MarkSpam: Could not open output CONTENT file '" & FilePath & "'!", 1)
+            ContentReader.Close()
             Exit Sub
         End Try
 
