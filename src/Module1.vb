@@ -855,10 +855,10 @@ Partial Module Module1
 
         Try
             ' Collect datetimestamps.
-            NowStr = Now
+            NowStr = Now.ToString("MM/dd/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
             JLog("NowStr: " & NowStr, 10)
-            ' Now was turned into text in the current culture. The splits assume a date part with
-            ' "/" separators, a space, then a time with ":" separators.
+            ' Now is turned into text in a fixed form, whatever the culture: a month-first date part
+            ' with "/" separators, a space, then a 24-hour time with ":" separators.
             NowArray1 = NowStr.Split(" "c)
             NowArray2 = NowArray1(1).Split(":"c)
 

@@ -84,7 +84,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub StatisticsGetOneRowEachUnderOneHeader()
-        Dim Mail As New MailEnable("StatToFile=yes", Addresses:="bob@example.org")
+        Dim Mail As New MailEnable("StatToFile=yes", Addresses:="bob@example.org") With {.Lang = "de_DE.UTF-8"}
         QueueBannedThenClean(Mail)
         Dim Rows() As String = Mail.Stats()
         Assert.Equal(3, Rows.Length)

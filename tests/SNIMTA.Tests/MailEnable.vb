@@ -4,6 +4,8 @@ Friend Class MailEnable
 
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "snimta-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Own As String = Path.Combine(Folder, "Program", "SNIMTA")
+    ' The culture SNIMTA runs in, as LANG names it; Nothing keeps this run's own.
+    Public Lang As String
 
     Public Sub New(Config As String, Optional Addresses As String = "", Optional Phrases As String = "", Optional IgnoreFrom As String = "")
         Directory.CreateDirectory(Own)
@@ -31,6 +33,7 @@ Friend Class MailEnable
         Start.UseShellExecute = False
         Start.RedirectStandardOutput = True
         Start.EnvironmentVariables("SNIMTA_EXE") = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SNIMTA.exe")
+        If Lang IsNot Nothing Then Start.EnvironmentVariables("LANG") = Lang
         Using Run As Process = Process.Start(Start)
             Dim Output As String = Run.StandardOutput.ReadToEnd()
             Run.WaitForExit()
