@@ -905,6 +905,12 @@ Partial Module Module1
 
             ' Clears only this record's copy; _LongMessage itself is untouched.
             If StatRecordLong = False Then LongMessage = ""
+            ' A quote inside a field is doubled, so that each field stays one quoted CSV field.
+            FromAdd = Replace(FromAdd, "'", "''")
+            ToAdd = Replace(ToAdd, "'", "''")
+            Subject = Replace(Subject, "'", "''")
+            KeyWord = Replace(KeyWord, "'", "''")
+            LongMessage = Replace(LongMessage, "'", "''")
             StatWriter.WriteLine("'" & NowDateStr & "','" & FromAdd & "','" & ToAdd & "','" & Trim(Subject) & "','" & StatStatusStr & "','" & KeyWord & "','" & LongMessage & "'")
             StatWriter.Close()
             StatWriter = Nothing

@@ -89,7 +89,7 @@ Public Class JobTests
         Dim Rows() As String = Mail.Stats()
         Assert.Equal(3, Rows.Length)
         Assert.Equal("'Date Time','From','To','Subject','Status','KeyWord','Message'", Rows(0))
-        Assert.EndsWith("','joe@example.com','ann@example.org,bob@example.org,','','BannedAddress','bob@example.org','Recipient address 'bob@example.org' matches a banned address.(Address 'bob@example.org' matched banned address 'bob@example.org'.)'", Rows(1))
+        Assert.EndsWith("','joe@example.com','ann@example.org,bob@example.org,','','BannedAddress','bob@example.org','Recipient address ''bob@example.org'' matches a banned address.(Address ''bob@example.org'' matched banned address ''bob@example.org''.)'", Rows(1))
         Assert.EndsWith("','joe@example.com','ann@example.org,','Lunch','OK','',''", Rows(2))
     End Sub
 

@@ -34,7 +34,7 @@ Public Class RuleTests
         Dim Mail As New MailEnable("StatToFile=yes", Phrases:="(b)free(b)", IgnoreFrom:="joe@example.com")
         Mail.Queue(JobTests.Command, JobTests.Message("Lunch", From:="Free Offers <promo@example.net>"), Id:="MSG1")
         Mail.Queue(JobTests.Command, JobTests.Message("free lunch", From:="joe@example.com"), Id:="MSG2")
-        Assert.Contains("'BannedPhraseInHeader',' free ','From name 'Free Offers'", Mail.Stats()(1))
+        Assert.Contains("'BannedPhraseInHeader',' free ','From name ''Free Offers''", Mail.Stats()(1))
         Assert.Equal(0, Mail.Left("MSG1"))
         Assert.Equal(2, Mail.Left("MSG2"))
     End Sub
