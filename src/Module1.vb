@@ -867,13 +867,12 @@ Partial Module Module1
             NowSS = Right("00" & NowArray2(2), 2)
             NowArray2 = NowArray1(0).Split("/"c)
             NowYY = Right("00" & NowArray2(2), 2)
-            NowDD = Right("00" & NowArray2(0), 2)
-            NowMM = Right("00" & NowArray2(1), 2)
+            NowMM = Right("00" & NowArray2(0), 2)
+            NowDD = Right("00" & NowArray2(1), 2)
             ' Each field is padded or cut to two digits ("7" gives "07", "1234" gives "34"). The
-            ' file name takes the third, first and second date fields in that order, giving one
-            ' file per day.
-            NowFNDate = NowYY & NowDD & NowMM
-            NowDateStr = NowYY & "-" & NowDD & "-" & NowMM & " " & NowHH & ":" & NowNN & ":" & NowSS
+            ' file name takes the year, month and day in that order, giving one file per day.
+            NowFNDate = NowYY & NowMM & NowDD
+            NowDateStr = NowYY & "-" & NowMM & "-" & NowDD & " " & NowHH & ":" & NowNN & ":" & NowSS
 
             ' Build fullpath to stat file.
             Dim Pathname As String = RootPath & "\stats"
