@@ -81,7 +81,6 @@ Partial Module Module1
         Dim BodyFile As String
         Dim arrRest() As String
         Dim RestStr As String
-        Dim Separators As String = " "
         Dim MessageID As String
         Dim RegKey As Microsoft.Win32.RegistryKey
         Dim KeyPath As String
@@ -95,7 +94,7 @@ Partial Module Module1
         ' Six trailing spaces guarantee the split yields at least seven items, so arrRest(1)
         ' exists even with no arguments. A bare "ABC" gives MessageID "ABC" and an empty
         ' ConnectorCode.
-        arrRest = RestStr.Split(Separators.ToCharArray)
+        arrRest = RestStr.Split(" "c)
 
         ' CreateEventSource throws when the source already exists; the error is ignored so later
         ' runs carry on.
@@ -369,14 +368,12 @@ Partial Module Module1
         ' Rewrites the message, replacing the Subject header with one that carries the
         ' WussFlag so that the message can be filtered on the Subject header.
 
-        Dim ErrCode As String = ""
         Dim ii As Integer
         Dim aRead() As String
         Dim TextLine As String
         Dim Parameter As String
         Dim Value As String
         Dim HeaderEnd As Boolean
-        Dim SubjectLine As String
         Dim ContentReader As IO.TextReader
         Dim ContentWriter As IO.TextWriter
         ' The message is rewritten into a sibling file ending in "x" and only then swapped in, so
@@ -401,7 +398,6 @@ Partial Module Module1
         End Try
 
         TextLine = ""
-        SubjectLine = ""
         ii = 0
 
         ' Read and write the headers
@@ -426,8 +422,7 @@ Partial Module Module1
                         Case "subject"
                             ' Every Subject header line is replaced, and the new text is built
                             ' from _Subject rather than from the header's own value.
-                            SubjectLine = "Subject: " & WussFlag & " " & _Subject
-                            ContentWriter.WriteLine(SubjectLine)
+                            ContentWriter.WriteLine("Subject: " & WussFlag & " " & _Subject)
                         Case Else
                             ContentWriter.WriteLine(TextLine)
                     End Select
@@ -716,9 +711,8 @@ Partial Module Module1
         ' shrink, not tabs.
         Dim ThisChar As String = vbNullChar         ' Set so as to guarantee a non space
         Dim BuildString As New StringBuilder        ' builds the stripped return string.
-        Dim StrLen As Long = OrigStr.Length
 
-        For ii = 0 To StrLen - 1
+        For ii = 0 To OrigStr.Length - 1
             LastChar = ThisChar
             ThisChar = OrigStr.Substring(ii, 1)
             If Not ((LastChar = " ") And (ThisChar = " ")) Then
@@ -736,7 +730,6 @@ Partial Module Module1
         ' Settings found in the file override the defaults above.
 
         Dim ii As Integer
-        Dim aRead As String = ""
         Dim TextLine As String
         Dim aLine() As String
         Dim ConfigReader As IO.TextReader
